@@ -1,0 +1,6 @@
+''' <summary>
+''' Abstract and generic entity object.
+''' </summary>
+<Serializable()> _
+Public MustInherit Class EntityBase
+End Class
