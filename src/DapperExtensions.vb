@@ -13,7 +13,7 @@ Public Module DapperExtensions
         ' Dapper buffers the whole result (the True argument) before Any checks for a first
         ' row, so cost grows with the row count. The first column of each row is read as
         ' Integer.
-        Return connection.Query(Of Integer)(query, Nothing, Nothing, True, Nothing, Nothing).Any
+        Return connection.Query(Of Integer)(query, CObj(Nothing), Nothing, True, Nothing, Nothing).Any
     End Function
 
     ''' <summary>
