@@ -1,18 +1,18 @@
 Imports System.Data
+Imports System.Data.Common
 Imports System.IO
 Imports Dapper
 
 <Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>A file database made once per run, through Mono's Mono.Data.Sqlite.</summary>
+''' <summary>A file database made once per run, through Mono's Mono.Data.Sqlite provider.</summary>
 Public Module Sqlite
-
-  Private ReadOnly ConnectionType As Type = Type.GetType("Mono.Data.Sqlite.SqliteConnection, Mono.Data.Sqlite, Version=4.0.0.0, Culture=neutral, PublicKeyToken=0738eb9f132ed756", True)
 
   Public ReadOnly ConnectionString As String = CreateDatabase()
 
   Public Function Open(connectionString As String) As IDbConnection
-    Dim connection As IDbConnection = DirectCast(Activator.CreateInstance(ConnectionType, connectionString), IDbConnection)
+    Dim connection As IDbConnection = DbProviderFactories.GetFactory("Mono.Data.Sqlite").CreateConnection()
+    connection.ConnectionString = connectionString
     connection.Open()
     Return connection
   End Function
