@@ -50,13 +50,9 @@ Namespace CSScriptLibrary
       If CacheEnabled AndAlso Loaded.TryGetValue(assemblyFile, asm) Then Return asm
       If Not (CacheEnabled AndAlso File.Exists(assemblyFile)) Then Compile(scriptFile, assemblyFile, debugBuild, refAssemblies)
       Dim pdbFile As String = Path.ChangeExtension(assemblyFile, ".pdb")
-      If Not GlobalSettings.InMemoryAsssembly Then
-        asm = Assembly.LoadFrom(assemblyFile)
-      ElseIf File.Exists(pdbFile) Then
-        asm = Assembly.Load(File.ReadAllBytes(assemblyFile), File.ReadAllBytes(pdbFile))
-      Else
-        asm = Assembly.Load(File.ReadAllBytes(assemblyFile))
-      End If
+      asm = If(GlobalSettings.InMemoryAsssembly,
+        Assembly.Load(File.ReadAllBytes(assemblyFile), If(File.Exists(pdbFile), File.ReadAllBytes(pdbFile), Nothing)),
+        Assembly.LoadFrom(assemblyFile))
       Return Loaded.GetOrAdd(assemblyFile, asm)
     End Function
 
