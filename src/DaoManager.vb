@@ -124,7 +124,7 @@ Public Module DaoManager
                 currentName = currentName.Substring(0, currentName.Length - 4)
                 ' A name without Separator gives one element. splittedName(1) then throws, and
                 ' the Catch below ends the whole cleanup.
-                Dim splittedName As String() = currentName.Split(DaoManager.Separator)
+                Dim splittedName As String() = currentName.Split(Separator)
 
                 Dim timestampNames As SortedSet(Of String) = Nothing
                 ' SortedSet orders timestamps as strings. The zero-padded format makes string
@@ -263,13 +263,13 @@ Public NotInheritable Class DaoManager(Of TDao As {Class, IDao})
         Dim scriptDebug As Boolean = My.Settings.EnableScriptsDebug
 
         ' Checks if the compiled data script assembly is up-to-date.
-        Dim lastWriteTimeUtc As DateTime = File.GetLastWriteTimeUtc(DaoManager(Of TDao).InputPath)
+        Dim lastWriteTimeUtc As DateTime = File.GetLastWriteTimeUtc(InputPath)
         ' The file name embeds the script's last write time. An edited script gets a new name
         ' and is recompiled, while an unchanged one reuses the same name.
-        Dim outputPath As String = DaoManager(Of TDao).EncodeOutputPath(lastWriteTimeUtc)
+        Dim outputPath As String = EncodeOutputPath(lastWriteTimeUtc)
 
         ' Loads the latest version of the data script: loaded assemblies are cached by CS-Script.
-        Dim asm As Reflection.Assembly = CSScriptLibrary.CSScript.Load(DaoManager(Of TDao).InputPath, outputPath, scriptDebug, New String() {})
+        Dim asm As Reflection.Assembly = CSScriptLibrary.CSScript.Load(InputPath, outputPath, scriptDebug, New String() {})
 
         ' With the assembly in our hands, we can almost easily get a new instance.
         Dim asmHelper As CSScriptLibrary.AsmHelper = New CSScriptLibrary.AsmHelper(asm)
@@ -284,7 +284,7 @@ Public NotInheritable Class DaoManager(Of TDao As {Class, IDao})
     ''' <returns>The actual data script path.</returns>
     Private Shared Function EncodeInputPath() As String
         Dim safeName As String = ScriptName.Replace(DaoManager.Separator, ControlChars.NullChar)
-        Return Path.Combine(GEnvironment.MapPath(My.Settings.ScriptsPath), safeName + "." + DaoManager(Of TDao).ScriptsFileExtension)
+        Return Path.Combine(GEnvironment.MapPath(My.Settings.ScriptsPath), safeName + "." + ScriptsFileExtension)
     End Function
 
     ''' <summary>
@@ -295,7 +295,7 @@ Public NotInheritable Class DaoManager(Of TDao As {Class, IDao})
     Private Shared Function EncodeOutputPath(ByVal lastWriteTimeUtc As DateTime) As String
         ' The fff part adds milliseconds. Zero-padding keeps names sortable as strings in
         ' ClearCompiledScripts.
-        Return String.Format("{0}{1}{2:yyyy-MM-dd-HH-mm-ss-fff}.dll", DaoManager(Of TDao).OutputName, DaoManager.Separator, lastWriteTimeUtc)
+        Return String.Format("{0}{1}{2:yyyy-MM-dd-HH-mm-ss-fff}.dll", OutputName, DaoManager.Separator, lastWriteTimeUtc)
     End Function
 
 End Class
