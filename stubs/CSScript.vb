@@ -11,12 +11,12 @@ Namespace csscript
 
   Public NotInheritable Class CSSEnvironment
 
-    Friend Shared ScriptTempDir As String = Path.GetTempPath()
-
-    ''' <summary>Sets, and makes, the folder the script engine works in.</summary>
+    ''' <summary>
+    ''' Makes the folder the script engine works in. Load writes each assembly to the file it is
+    ''' given, so nothing else here needs the folder.
+    ''' </summary>
     Public Shared Sub SetScriptTempDir(path As String)
       Directory.CreateDirectory(path)
-      ScriptTempDir = path
     End Sub
 
   End Class
